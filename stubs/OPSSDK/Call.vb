@@ -95,8 +95,8 @@ Namespace OPSSDK
             Send("AUDIO", Convert.ToBase64String(audio))
         End Sub
 
-        Private Sub Send(word As String, Optional rest As String = Nothing)
-            extension.Client.Send(String.Join(" ", word, id, rest).TrimEnd())
+        Private Sub Send(word As String, ParamArray fields As String())
+            extension.Client.Send(String.Join(" ", {word, id}.Concat(fields)))
         End Sub
 
         ' Audio that comes in is dropped, as the speaker stand-in would drop it.

@@ -44,8 +44,9 @@ Namespace Ozeki.Media.MediaHandlers
                 espeak.StandardOutput.BaseStream.CopyTo(audio)
                 espeak.WaitForExit()
             End Using
+            Dim wav = audio.ToArray()
             For Each phoneCall In Calls
-                phoneCall.SendAudio(audio.ToArray())
+                phoneCall.SendAudio(wav)
             Next
             RaiseEvent Stopped(Me, EventArgs.Empty)
         End Sub

@@ -87,9 +87,10 @@ Module PhoneSystem
                                              End Sub)
             Case "CALL"
                 If holders.TryGetValue(rest, other) Then
-                    calls(key) = {peer, other}
+                    pair = {peer, other}
+                    calls(key) = pair
                     other.Send(String.Join(" ", "RING", key, peer.Number))
-                    Notify(key, "Ringing", calls(key), callerOnly:=True)
+                    Notify(key, "Ringing", pair, callerOnly:=True)
                 Else
                     Console.WriteLine("Call {0} from {1} to {2}: NumberNotFound", key, peer.Number, rest)
                     peer.Send(String.Join(" ", "CALLERROR", key, "NumberNotFound"))
@@ -124,11 +125,9 @@ Module PhoneSystem
         If holders.TryGetValue(peer.Number, holder) AndAlso holder Is peer Then
             holders.Remove(peer.Number)
         End If
-        For Each key In calls.Keys.ToList()
-            If calls(key).Contains(peer) Then
-                Notify(key, "Completed", calls(key))
-                calls.Remove(key)
-            End If
+        For Each ended In calls.Where(Function(entry) entry.Value.Contains(peer)).ToList()
+            Notify(ended.Key, "Completed", ended.Value)
+            calls.Remove(ended.Key)
         Next
         Console.WriteLine("Client of {0} left", peer.Number)
     End Sub
