@@ -174,15 +174,17 @@ Module Module1
     End Function
 
     Private Sub call_CallErrorOccured(ByVal sender As Object, ByVal e As Ozeki.VoIP.VoIPEventArgs(Of OPSSDKCommon.Model.Call.CallError))
-        'A call error has appeared. Clear the call.
-        phoneCall = Nothing
+        'A call error has appeared. Clear the call, unless a newer one is tracked.
+        If (sender Is phoneCall) Then
+            phoneCall = Nothing
+        End If
         Console.WriteLine("Call error occurred: {0}", e.Item)
     End Sub
 
     Sub call_CallStateChanged(ByVal sender As Object, ByVal e As Ozeki.VoIP.VoIPEventArgs(Of OPSSDKCommon.Model.Call.CallState))
-        If (CallStateHelper.IsCallEnded(e.Item)) Then
+        If (CallStateHelper.IsCallEnded(e.Item) AndAlso sender Is phoneCall) Then
             ' Clearing the call here lets call, callandsay and incoming calls work again after the
-            ' other side hangs up.
+            ' other side hangs up. The end of a call already hung up leaves a newer call tracked.
             phoneCall = Nothing
         End If
         Console.WriteLine("Call state changed: {0}", e.Item)
@@ -207,6 +209,9 @@ Module Module1
             End If
 
             Dim stringParts = GetStringParts(line)
+            If (stringParts.Count = 0) Then
+                Continue While
+            End If
             ' Only the command word is lowercased, so commands ignore case while recipients and
             ' message text keep theirs.
             Dim command = stringParts(0).ToLower()
@@ -402,8 +407,10 @@ Module Module1
     End Sub
 
     Private Sub HangupCall()
-        If Not IsNothing(phoneCall) Then
-            phoneCall.HangUp()
+        ' Read once, as the event thread may clear the field meanwhile.
+        Dim currentCall = phoneCall
+        If Not IsNothing(currentCall) Then
+            currentCall.HangUp()
             ' Cleared right after HangUp, so a new call can start without waiting for the
             ' ended-state event.
             phoneCall = Nothing

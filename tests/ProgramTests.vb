@@ -26,9 +26,9 @@ Public Class ProgramTests
     <Fact>
     Public Sub ReadsCommandsUntilExit()
         Using program = ConsoleRun.LoggedIn("100")
-            program.Type("", "frobnicate", "Help", "exit")
-            ' The empty line prints nothing but the prompt again.
-            program.WaitFor("\G" & Regex.Escape("[100@127.0.0.1]> Invalid command."), isRegex:=True)
+            program.Type("", "   ", """""", "frobnicate", "Help", "exit")
+            ' An empty line, spaces alone and an empty quote pair print nothing but the prompt again.
+            program.WaitFor("\G(" & Regex.Escape("[100@127.0.0.1]> ") & "){3}Invalid command\.", isRegex:=True)
             program.WaitFor("Available commands:")
             Assert.Equal(0, program.ExitCode())
         End Using
