@@ -56,7 +56,7 @@ Module Module1
         Dim returnVal
 
         'Read input value to login
-        Console.Write(prompt & "" & inputName & ": ")
+        Console.Write(prompt & inputName & ": ")
         While True
             Dim line = Console.ReadLine()
             ' With readWhileEmpty False, an empty line is returned as is, and the caller applies
